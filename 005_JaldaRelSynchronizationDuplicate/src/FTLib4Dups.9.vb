@@ -1,7 +1,6 @@
 #If Not LightVersion Then
 Imports System.IO
 Partial Class FTLib4Dups
-    Private _mergedItems As Dictionary(Of String, FTFolder)
 
     ''' <summary>
     ''' Returns True only when the pair may be merged. Every Exit Function before an assignment
