@@ -161,6 +161,8 @@ namespace Redemption
 
         RDOStore Store { get; }
 
+        void CopyTo(object target);
+
         void Save();
 
         void Delete();
@@ -652,7 +654,7 @@ namespace Redemption
         public int MonthOfYear { get; set; }
         public int Occurrences { get; set; }
         public bool NoEndDate { get; set; }
-        public bool Regenerate { get; set; }
+        public bool REgenerate { get; set; }
         public string Description { get; set; }
         public DateTime StartTime { get; set; }
         public DateTime EndTime { get; set; }

@@ -5,7 +5,6 @@ using System.Linq;
 using System.Text;
 using BrivoRio.SyncManager.Model;
 using BrivoRio.SyncManager.Storage;
-using BrivoRio.SyncManager.Items;
 using Microsoft.Synchronization;
 using Microsoft.Synchronization.MetadataStorage;
 using System.Diagnostics;

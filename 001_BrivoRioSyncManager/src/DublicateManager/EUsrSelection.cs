@@ -1,0 +1,16 @@
+namespace BrivoRio.SyncManager.DublicateManager
+{
+    /// <summary>
+    /// What to do with a received item and its duplicates; the values are those of part 005's
+    /// FTDuplicatesManager.eUsrSelection.
+    /// </summary>
+    public enum EUsrSelection
+    {
+        UsrMergeItems = 2,
+        UsrLeaveExistingItem = 3,
+        UsrLeaveReceivedItem = 4,
+        UsrKeepBothItems = 5,
+        UsrLeaveOlderItem = 7,
+        UsrLeaveNewerItem = 8
+    }
+}
