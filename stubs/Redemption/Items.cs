@@ -571,8 +571,6 @@ namespace Redemption
     {
         public string Name { get; set; }
 
-        public string Address { get; set; }
-
         public object MAPIOBJECT
         {
             get { return this; }

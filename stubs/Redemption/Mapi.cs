@@ -32,8 +32,6 @@ namespace Redemption
 
     public enum TxStoreKind
     {
-        skUnknown,
-        skPstAnsi,
         skPstUnicode,
         skIMAP4,
         skHotmail,
@@ -62,21 +60,16 @@ namespace Redemption
 
     public enum ContentFuzzyLevel
     {
-        FL_FULLSTRING = 0,
         FL_SUBSTRING = 1,
-        FL_PREFIX = 2,
         FL_IGNORECASE = 0x10000,
         FL_IGNORENONSPACE = 0x20000
     }
 
     public enum PropsRelop
     {
-        RELOP_LT = 0,
         RELOP_LE = 1,
-        RELOP_GT = 2,
         RELOP_GE = 3,
-        RELOP_EQ = 4,
-        RELOP_NE = 5
+        RELOP_EQ = 4
     }
 
     /// <summary>

@@ -78,11 +78,6 @@ namespace Redemption
             return DefaultStore.GetDefaultFolder(folderType);
         }
 
-        public RDOMail GetMessageFromID(string entryId, object storeId = null, object flags = null)
-        {
-            return DefaultStore.GetMessageFromID(entryId);
-        }
-
         /// <summary>
         /// Opens a file written by RDOMail.SaveAs; the item belongs to no folder until copied into one.
         /// </summary>
@@ -212,17 +207,12 @@ namespace Redemption
             get { return true; }
         }
 
-        public string Name
-        {
-            get { return "Personal Folders"; }
-        }
-
         public TxStoreKind StoreKind
         {
             get { return TxStoreKind.skPstUnicode; }
         }
 
-        public RDOFolder RootFolder { get; private set; }
+        private RDOFolder RootFolder { get; set; }
 
         internal RDOSession Session { get; private set; }
 
@@ -277,14 +267,6 @@ namespace Redemption
             lock (SyncRoot)
             {
                 folders[folder.EntryID] = folder;
-            }
-        }
-
-        internal void Unregister(RDOFolder folder)
-        {
-            lock (SyncRoot)
-            {
-                folders.Remove(folder.EntryID);
             }
         }
 
@@ -397,19 +379,6 @@ namespace Redemption
             destination.Folders.Attach(this);
         }
 
-        public void Delete()
-        {
-            Parent.Folders.Remove(this);
-            foreach (RDOFolder folder in Folders.ToList())
-            {
-                folder.Delete();
-            }
-            foreach (RDOMail item in Items.ToList())
-            {
-                item.Delete();
-            }
-            Store.Unregister(this);
-        }
     }
 
     /// <summary>
