@@ -157,9 +157,9 @@ namespace Google.Apis.Tasks.v1
             return new ListRequest(service, tasklist);
         }
 
-        public TaskRequest Get(string tasklist, string task)
+        public TaskRequest<Task> Get(string tasklist, string task)
         {
-            return new TaskRequest(service, "GET", null, tasklist, task);
+            return new TaskRequest<Task>(service, "GET", null, tasklist, task);
         }
 
         public InsertRequest Insert(Task body, string tasklist)
@@ -167,14 +167,14 @@ namespace Google.Apis.Tasks.v1
             return new InsertRequest(service, body, tasklist);
         }
 
-        public TaskRequest Patch(Task body, string tasklist, string task)
+        public TaskRequest<Task> Patch(Task body, string tasklist, string task)
         {
-            return new TaskRequest(service, "PATCH", body, tasklist, task);
+            return new TaskRequest<Task>(service, "PATCH", body, tasklist, task);
         }
 
-        public DeleteRequest Delete(string tasklist, string task)
+        public TaskRequest<string> Delete(string tasklist, string task)
         {
-            return new DeleteRequest(service, tasklist, task);
+            return new TaskRequest<string>(service, "DELETE", null, tasklist, task);
         }
 
         public class ListRequest : TasksRequest<Data.Tasks>
@@ -207,9 +207,9 @@ namespace Google.Apis.Tasks.v1
         }
 
         /// <summary>
-        /// A call on one task that answers with the task: get, and patch with a body.
+        /// A call on one task: get and patch answer with the task, delete with nothing.
         /// </summary>
-        public class TaskRequest : TasksRequest<Task>
+        public class TaskRequest<TResponse> : TasksRequest<TResponse>
         {
             public TaskRequest(IClientService service, string httpMethod, Task body, string tasklist, string task)
                 : base(service, httpMethod, TaskPath, body)
@@ -238,24 +238,6 @@ namespace Google.Apis.Tasks.v1
 
             [RequestParameter("tasklist", RequestParameterType.Path)]
             public string Tasklist { get; private set; }
-        }
-
-        public class DeleteRequest : TasksRequest<string>
-        {
-            public DeleteRequest(IClientService service, string tasklist, string task)
-                : base(service, "DELETE", TaskPath, null)
-            {
-                Tasklist = tasklist;
-                TaskId = task;
-                AddParameter("tasklist", "path");
-                AddParameter("task", "path");
-            }
-
-            [RequestParameter("tasklist", RequestParameterType.Path)]
-            public string Tasklist { get; private set; }
-
-            [RequestParameter("task", RequestParameterType.Path)]
-            public string TaskId { get; private set; }
         }
     }
 }
