@@ -28,13 +28,13 @@ namespace SyncExample
             var command = args.Length > 0 ? args[0] : "";
             switch (command)
             {
-                case "tasklists":
+                case "tasklists" when args.Length > 1:
                     TaskLists(args[1], args.Length > 2 ? args[2] : null);
                     return 0;
-                case "sync":
+                case "sync" when args.Length > 1:
                     Sync(args[1]);
                     return 0;
-                case "storage":
+                case "storage" when args.Length > 2:
                     Storage(args[1], args[2]);
                     return 0;
                 case "backup":
