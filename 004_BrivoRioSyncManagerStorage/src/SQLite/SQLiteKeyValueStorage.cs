@@ -75,7 +75,8 @@ namespace BrivoRio.SyncManager.Storage.SQLite
         /// <summary>
         /// At most two write attempts: on the first SQLiteException the file is deleted and
         /// recreated, then the insert is retried once; a second failure is logged and the loop
-        /// exits without throwing, so the value is lost.
+        /// exits without throwing, so the value is lost. A busy or locked database is not
+        /// corrupted: that error goes to the caller and the file is kept.
         /// </summary>
         public void AddOrUpdate(String id, String value)
         {
@@ -106,7 +107,7 @@ namespace BrivoRio.SyncManager.Storage.SQLite
                             tryingToRecreate = false;
                             break;
                         }
-                        catch (SQLiteException)
+                        catch (SQLiteException ex) when (ex.ResultCode != SQLiteErrorCode.Busy && ex.ResultCode != SQLiteErrorCode.Locked)
                         {
                             if (tryingToRecreate)
                             {
