@@ -69,11 +69,10 @@ namespace JaldaRel.Sync2.Backup
             var info = GetLastBackupInfo(entryId, storeId)
                 .IncrementTotalChanges(changedItems);
 
-            if (ShouldSync(info))
+            // Without the lock after the timeout the backup is skipped, and the changes carry
+            // over to a later call.
+            if (ShouldSync(info) && this.mutex.WaitOne(config.TimeoutAfter))
             {
-                // The wait result is ignored, so after the timeout the backup still runs without
-                // holding the lock.
-                this.mutex.WaitOne(config.TimeoutAfter);
                 try
                 {
                     using (var backup = new BackupRestore((LangCodes)langCode))

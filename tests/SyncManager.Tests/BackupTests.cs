@@ -1,5 +1,6 @@
 using System;
 using System.Linq;
+using System.Threading;
 
 using JaldaRel.Sync2.Backup;
 
@@ -36,6 +37,42 @@ namespace SyncManager.Tests
 
             backups.BackupFolder(folder.EntryID, folder.StoreID, 1, English);
             Assert.Equal(1, backups.GetFolderBackupFilesCount(folder.EntryID, folder.StoreID, English));
+
+            backups.BackupFolder(folder.EntryID, folder.StoreID, 19, English);
+            Assert.Equal(1, backups.GetFolderBackupFilesCount(folder.EntryID, folder.StoreID, English));
+        }
+
+        [Fact]
+        public void BackupWaitsForTheLockOnlyUntilTheTimeout()
+        {
+            var folder = NewFolder("Call");
+            var backups = BackupManager.Instance;
+            using (var held = new ManualResetEventSlim())
+            using (var done = new ManualResetEventSlim())
+            {
+                var holder = new Thread(() =>
+                {
+                    using (var mutex = new Mutex(false, "sync2_backup_restore"))
+                    {
+                        mutex.WaitOne();
+                        held.Set();
+                        done.Wait();
+                        mutex.ReleaseMutex();
+                    }
+                });
+                holder.Start();
+                held.Wait();
+                try
+                {
+                    backups.BackupFolder(folder.EntryID, folder.StoreID, 1, English);
+                }
+                finally
+                {
+                    done.Set();
+                    holder.Join();
+                }
+            }
+            Assert.Equal(0, backups.GetFolderBackupFilesCount(folder.EntryID, folder.StoreID, English));
 
             backups.BackupFolder(folder.EntryID, folder.StoreID, 19, English);
             Assert.Equal(1, backups.GetFolderBackupFilesCount(folder.EntryID, folder.StoreID, English));
