@@ -51,6 +51,7 @@ namespace JaldaRel.Sync2.Win8 {
 
         private MetroStorageFolder storageFolder;
         private Task<MetroStorageFolder> task;
+        private readonly object statusLock = new object();
 
         private IntegrationManager() {}
 
@@ -97,12 +98,15 @@ namespace JaldaRel.Sync2.Win8 {
         /// until then the continuation in Start writes it.
         /// </summary>
         public void SetStatus(SyncStatus status) {
-            LastStatus = status;
-            if ((task == null) || (!task.IsCompleted) || (storageFolder == null)) return;
+            // One writer at a time, as the continuation in Start may replay the status meanwhile.
+            lock (statusLock) {
+                LastStatus = status;
+                if ((task == null) || (!task.IsCompleted) || (storageFolder == null)) return;
 
-            // Overwrites the whole file each time, so the tile only ever sees the latest status.
-            var content = JsonConvert.SerializeObject(status);
-            storageFolder.WriteFile("laststatus", content);
+                // Overwrites the whole file each time, so the tile only ever sees the latest status.
+                var content = JsonConvert.SerializeObject(status);
+                storageFolder.WriteFile("laststatus", content);
+            }
         }
 
         public void Dispose() {

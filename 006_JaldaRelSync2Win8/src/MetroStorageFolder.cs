@@ -71,9 +71,9 @@ namespace JaldaRel.Sync2.Win8
                     // which throws and faults that continuation.
                     return null;
                 }
-                var localState = t.Result.GetDirectories("LocalState").FirstOrDefault();
-                // Throws inside the continuation, so the returned task faults instead of yielding
-                // a folder.
+                // A package folder that installation has only just created may not hold LocalState
+                // yet; it is created then, so the status can be written.
+                var localState = t.Result.GetDirectories("LocalState").FirstOrDefault() ?? t.Result.CreateSubdirectory("LocalState");
                 if (localState == null) throw new DirectoryNotFoundException("LocalState folder not found");
                 Log.Debug("Package LocalState folder found at localtion {0}", localState.FullName);
                 return new MetroStorageFolder(localState);
@@ -94,10 +94,10 @@ namespace JaldaRel.Sync2.Win8
             var fileSystemWatcher = new FileSystemWatcher(packages.FullName);
 
             Action<FileSystemEventArgs> handler = (args) => {
-                if (args.Name.ToUpper().StartsWith(targetPackage)) {
-                    // SetResult throws if a second matching folder appears after the first has
-                    // completed the task.
-                    tcs.SetResult(new DirectoryInfo(args.FullPath));
+                // The first matching folder completes the task and stops the watcher; a later one
+                // changes nothing.
+                if (args.Name.ToUpper().StartsWith(targetPackage) && tcs.TrySetResult(new DirectoryInfo(args.FullPath))) {
+                    fileSystemWatcher.Dispose();
                 }
             };
 
@@ -122,8 +122,9 @@ namespace JaldaRel.Sync2.Win8
 
         public void Dispose()
         {
-            // Stops watching LocalState; the watcher itself stays undisposed.
+            // Stops watching LocalState and releases the watcher.
             if (fileSystemWatcher != null) fileSystemWatcher.EnableRaisingEvents = false;
+            if (fileSystemWatcher != null) fileSystemWatcher.Dispose();
         }
     }
 }
