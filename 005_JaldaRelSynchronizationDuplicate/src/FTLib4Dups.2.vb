@@ -10,7 +10,7 @@ Friend Partial Class FTLib4Dups
     ''' phone numbers, author or time stamps, as set out per Case below. Errors are logged and never
     ''' raised to the caller.
     ''' </summary>
-    Private Sub GetFilter(ByVal oItem As Object, ByVal Filter As Redemption.TableFilter)
+    Private Sub GetFilter(ByVal oItem As Object, ByRef Filter As Redemption.TableFilter)
         Try
             Dim newrestriction As Object = Nothing
             Dim newrestriction0 As Object = Nothing
@@ -167,7 +167,7 @@ Friend Partial Class FTLib4Dups
                                         add(Redemption.RestrictionKind.RES_CONTENT)
                                         newrestriction1.ulFuzzyLevel = Redemption.ContentFuzzyLevel.FL_IGNORECASE
                                         newrestriction1.ulPropTag = _
-                                        oItem.GetIDsFromNames("{00062004-0000-0000-C000-000000000046}", &H80A4) + 31
+                                        oItem.GetIDsFromNames("{00062004-0000-0000-C000-000000000046}", &H80A3) + 31
                                         newrestriction1.lpProp = appo
                                     End If
                                 Next
@@ -705,17 +705,17 @@ Friend Partial Class FTLib4Dups
                     newrestriction1.ulPropTag = Redemption.MAPITags.PR_SENDER_EMAIL_ADDRESS
                     newrestriction1.lpProp = oItem.SenderEmailAddress
                     ' The window is built from ReceivedTime and tested against
-                    ' PR_CLIENT_SUBMIT_TIME. Subject and sender address are added even when empty.
+                    ' PR_MESSAGE_DELIVERY_TIME. Subject and sender address are added even when empty.
                     newrestriction1 = newrestriction0. _
                         add(Redemption.RestrictionKind.RES_PROPERTY)
                     newrestriction1.relop = Redemption.PropsRelop.RELOP_LE
-                    newrestriction1.ulPropTag = Redemption.MAPITags.PR_CLIENT_SUBMIT_TIME
+                    newrestriction1.ulPropTag = Redemption.MAPITags.PR_MESSAGE_DELIVERY_TIME
                     newrestriction1.lpProp = _
                     DateAdd(DateInterval.Second, 1, CType(oItem.ReceivedTime.ToUniversalTime(), Date))
                     newrestriction1 = newrestriction0. _
                         add(Redemption.RestrictionKind.RES_PROPERTY)
                     newrestriction1.relop = Redemption.PropsRelop.RELOP_GE
-                    newrestriction1.ulPropTag = Redemption.MAPITags.PR_CLIENT_SUBMIT_TIME
+                    newrestriction1.ulPropTag = Redemption.MAPITags.PR_MESSAGE_DELIVERY_TIME
                     newrestriction1.lpProp = _
                         DateAdd(DateInterval.Second, -1, CType(oItem.ReceivedTime.ToUniversalTime, Date))
 

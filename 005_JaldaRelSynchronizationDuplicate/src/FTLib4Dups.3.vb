@@ -160,12 +160,15 @@ PROC_ERR:
                 For Each DupItem As RDOMail In foundItemsList
                     Try
                         Dim id = DupItem.EntryID
-                        ' 3 is returned after the first found item even if this delete failed.
+                        ' 3 is returned after the first found item; a failed delete is logged
+                        ' and returns 0.
                         DirectCast(ReceivedItem, IRDOMail).Delete()
                         If Len(sGUID) = 0 Then
                             sGUID = FTHelper.CreateGUID
                         End If
-                    Catch
+                    Catch ex As Exception
+                        FTErrorLogger.Log(ex)
+                        Return 0
                     End Try
                     Return 3
                 Next

@@ -31,13 +31,16 @@ Partial Friend Class FTLib4Dups
 
             ' Old copies are deleted before the new item is moved in, so the item moved below is
             ' never caught by this filter. A failed delete is skipped so the remaining copies are
-            ' still removed.
-            For Each oItem As RDOMail In oITable
-                Try
-                    oItem.Delete()
-                Catch
-                End Try
-            Next
+            ' still removed. They are deleted from the last one down, so no index shifts past one
+            ' not yet seen. Without an identification no copy is known to be the same conflict.
+            If Len(sIdentificator) Then
+                For iOld As Integer = oITable.Count To 1 Step -1
+                    Try
+                        oITable.Item(iOld).Delete()
+                    Catch
+                    End Try
+                Next
+            End If
             ' Move returns the item in its new folder, and the properties below must be set on
             ' that object, not on the one passed in.
             ReceivedItem = ReceivedItem.Move(oConflictFolder)
@@ -146,7 +149,7 @@ Partial Friend Class FTLib4Dups
                     If bNot = False Then
                         LogMerge(oBaseItem, oReceivedItem, FTDuplicatesManager.DebugMode, "Add attachment = " & oReceivedItemAttachment.FileName)
                         CType(oBaseItem.Attachments, IRDOAttachments).Add(oReceivedItemAttachment)
-                        oBaseItem.Attachments.Item(1).Position = Len(oBaseItem.Body)
+                        oBaseItem.Attachments.Item(oBaseItem.Attachments.Count).Position = Len(oBaseItem.Body)
                     End If
                 Finally
                     If Not oReceivedItemAttachment Is Nothing Then Marshal.ReleaseComObject(oReceivedItemAttachment)

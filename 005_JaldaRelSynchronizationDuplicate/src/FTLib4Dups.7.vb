@@ -31,17 +31,17 @@ Partial Friend Class FTLib4Dups
                 If UBound(sOldCat) > 0 Then
                     With oBaseItem
                         For i = 0 To CShort(UBound(sOldCat))
-                            ' InStr is a substring test, so a category contained in a longer
-                            ' existing name counts as already present.
-                            If InStr(oBaseItem.Categories, sOldCat(i)) = 0 Then
-                                oBaseItem.Categories = oBaseItem.Categories & sListSep & sOldCat(i)
+                            ' Whole names are compared, so a category contained in a longer
+                            ' existing name is still added; an empty list takes no separator.
+                            If Not Array.Exists(Split(oBaseItem.Categories, sListSep), Function(c) Trim(c) = Trim(sOldCat(i))) Then
+                                oBaseItem.Categories = oBaseItem.Categories & IIf(Len(oBaseItem.Categories), sListSep, "") & sOldCat(i)
                                 bNeedMerge = True
                             End If
                         Next i
                     End With
                 Else
-                    If InStr(oBaseItem.Categories, sOldCat(i)) = 0 Then
-                        oBaseItem.Categories = oBaseItem.Categories & sListSep & sOldCat(i)
+                    If Not Array.Exists(Split(oBaseItem.Categories, sListSep), Function(c) Trim(c) = Trim(sOldCat(i))) Then
+                        oBaseItem.Categories = oBaseItem.Categories & IIf(Len(oBaseItem.Categories), sListSep, "") & sOldCat(i)
                         bNeedMerge = True
                     End If
                 End If

@@ -64,7 +64,11 @@ Partial Class FTLib4Dups
                     End If
                 End If
 
-                If Len(Replace(oItem1.Email1Address, " ", "")) = 0 And Len(Replace(oItem1.Email1Address, " ", "")) = 0 And Len(Replace(oItem1.Email1Address, " ", "")) = 0 Or Len(Replace(oItem1.Email1Address, " ", "")) = 0 And Len(Replace(oItem1.Email1Address, " ", "")) = 0 And Len(Replace(oItem1.Email1Address, " ", "")) = 0 Then
+                ' Merged only when an address of the first contact is also one of the second's.
+                Dim sItem2Emails As String = LCase(";" & oItem2.Email1Address & ";" & oItem2.Email2Address & ";" & oItem2.Email3Address & ";")
+                If Not (Len(Replace(oItem1.Email1Address, " ", "")) <> 0 And InStr(sItem2Emails, LCase(";" & oItem1.Email1Address & ";")) <> 0 Or _
+                        Len(Replace(oItem1.Email2Address, " ", "")) <> 0 And InStr(sItem2Emails, LCase(";" & oItem1.Email2Address & ";")) <> 0 Or _
+                        Len(Replace(oItem1.Email3Address, " ", "")) <> 0 And InStr(sItem2Emails, LCase(";" & oItem1.Email3Address & ";")) <> 0) Then
                     Call LogMerge(oItem1, oItem2, FTDuplicatesManager.DebugMode, "Merge rule applied. Do not merge if emails are different and no FirstName or LastName or CompanyName")
                 Else
                     CheckContactsForMerge = True
@@ -94,7 +98,7 @@ Partial Class FTLib4Dups
                 Static sBaseID As String
                 Static sItemID As String
 
-                If (oBaseItem.EntryID <> sBaseID And oItem.EntryID <> sItemID) Then
+                If (oBaseItem.EntryID <> sBaseID Or oItem.EntryID <> sItemID) Then
                     sw.WriteLine("=======================================================")
                     sw.WriteLine(Now.ToString())
                     sw.WriteLine("Base item = " & oBaseItem.Subject & " ID = " & oBaseItem.EntryID)
@@ -330,10 +334,11 @@ Partial Class FTLib4Dups
             oBackupFolder = GetBackupConflictFolder()
             If oBackupFolder Is Nothing Then Exit Sub
 
-            ' The copy gets the folder name plus "_" and this timestamp.
+            ' The copy gets the folder name plus "_" and this timestamp, with the AM/PM designator
+            ' where the culture has one.
             dtNow = Now
-            If Len(dtNow.ToString("AMPM")) Then
-                sNow = dtNow.ToString("yyyy_MM_dd_h_m_AMPM")
+            If Len(dtNow.ToString("tt")) Then
+                sNow = dtNow.ToString("yyyy_MM_dd_h_m_tt")
             Else
                 sNow = dtNow.ToString("yyyy_MM_dd_HH_mm")
             End If
@@ -398,7 +403,7 @@ Partial Class FTLib4Dups
     Private Sub CopyOLFolder(ByRef oFolder As Redemption.RDOFolder, ByVal oDestinationFolder As Redemption.RDOFolder)
 
         Try
-            Dim i As Short
+            Dim i As Integer
             Dim sFolderName As String
             Dim vResult As Redemption.RDOFolder = Nothing
             Dim oNewSubFolder As Redemption.RDOFolder = Nothing
