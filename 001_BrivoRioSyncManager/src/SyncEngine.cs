@@ -100,6 +100,7 @@ namespace BrivoRio.SyncManager
             try
             {
                 TotalChanges = 0;
+                ChangesApplied = 0;
 
                 rdoSession = RedemptionLoader.new_RDOSession();
                 rdoSession.Logon();
@@ -306,7 +307,7 @@ namespace BrivoRio.SyncManager
         }
 
         /// <summary>
-        /// The counter is not reset by Synchronize. Integer division runs before the float
+        /// Synchronize resets the counter. Integer division runs before the float
         /// conversion, so 2 of 3 gives 66, not 66.67. The check on TotalChanges skips division by
         /// zero. Changes whose sender type is named GoogleTasksProvider are labelled "Uploading",
         /// and all others "Downloading", as in "Uploading 66%".

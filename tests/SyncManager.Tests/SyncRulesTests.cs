@@ -100,6 +100,32 @@ namespace SyncManager.Tests
         }
 
         [Fact]
+        public void OutlookTaskCopiedToAnotherLeavesTheSourceAsItWas()
+        {
+            const int RtfInSync = 0x0E1F000B;
+            var source = OutlookItems.New("IPM.Task");
+            source[RtfInSync] = true;
+            var target = OutlookItems.New("IPM.Task", save: false);
+
+            new SyncRawItem(source).CopyTo(new SyncRawItem(target));
+
+            Assert.Equal(true, source[RtfInSync]);
+            Assert.Equal(false, target[RtfInSync]);
+        }
+
+        [Fact]
+        public void CacheTakesAnIdOnlyOnce()
+        {
+            var cache = new ObjectCache<string>();
+
+            Assert.True(cache.TryAdd("id", "first"));
+            Assert.False(cache.TryAdd("id", "second"));
+            string value;
+            Assert.True(cache.TryGet("id", out value));
+            Assert.Equal("first", value);
+        }
+
+        [Fact]
         public void HashFollowsTheUpdateStamp()
         {
             Func<string, string> hash = updated => new SyncTaskItem(new Task { UpdatedRaw = updated }).Hash;

@@ -245,7 +245,7 @@ namespace BrivoRio.SyncManager.DublicateManager
         #region IDisposable Support
         /// <summary>
         /// The COM releases run outside the disposing branch, and they act on static members shared
-        /// by all instances.
+        /// by all instances; those are cleared, so no instance uses or releases them again.
         /// </summary>
         protected virtual void Dispose(bool disposing)
         {
@@ -263,6 +263,8 @@ namespace BrivoRio.SyncManager.DublicateManager
                     Marshal.ReleaseComObject(UpdFolder);
                 if(RdoSession != null)
                     Marshal.ReleaseComObject(RdoSession);
+                UpdFolder = null;
+                RdoSession = null;
 
             }
             // Set even on repeat calls, so the COM objects are released at most once per instance.

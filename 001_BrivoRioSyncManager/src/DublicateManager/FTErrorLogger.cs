@@ -31,8 +31,7 @@ namespace BrivoRio.SyncManager.DublicateManager
         {
             try
             {
-                // The file name is appended with no separator, so PersonalDir must end with a path
-                // separator.
+                // The file goes inside PersonalDir, with or without a trailing separator.
                 StringBuilder logFilePath = new StringBuilder(DuplicatesManager.PersonalDir);
 
                 // When the directory does not exist, the message is dropped without an error.
@@ -41,7 +40,7 @@ namespace BrivoRio.SyncManager.DublicateManager
                     return;
                 }
 
-                logFilePath.Append("Lib4Dups.log");
+                logFilePath = new StringBuilder(Path.Combine(logFilePath.ToString(), "Lib4Dups.log"));
 
                 using (StreamWriter logFile = new StreamWriter(logFilePath.ToString(), true))
                 {
@@ -64,7 +63,7 @@ namespace BrivoRio.SyncManager.DublicateManager
                 if (!Directory.Exists(logFilePath.ToString()))
                     return;
 
-                logFilePath.Append("Lib4Dups.err");
+                logFilePath = new StringBuilder(Path.Combine(logFilePath.ToString(), "Lib4Dups.err"));
 
                 using (StreamWriter logFile = new StreamWriter(logFilePath.ToString(), true))
                 {

@@ -426,11 +426,7 @@ namespace BrivoRio.SyncManager.DublicateManager
                         iResult = LeaveItem(receivedItem, duplicates, true, sIdentificator);
                         break;
                     case EUsrSelection.UsrLeaveReceivedItem:
-                        // For LeaveReceivedItem, sIdentificator is parsed as a bool for
-                        // bLeaveExisting. A value that is not "True" or "False" throws, and the
-                        // catch below then returns 0.
-                        iResult = LeaveItem(receivedItem, duplicates,
-                            Convert.ToBoolean(sIdentificator));
+                        iResult = LeaveItem(receivedItem, duplicates, false, sIdentificator);
                         break;
                     case EUsrSelection.UsrKeepBothItems:
                         // KeepBoth changes nothing and returns the numeric value of the selection
@@ -441,10 +437,7 @@ namespace BrivoRio.SyncManager.DublicateManager
                         iResult = LeaveItemByDate(receivedItem, duplicates, true, sIdentificator);
                         break;
                     case EUsrSelection.UsrLeaveNewerItem:
-                        // For LeaveNewerItem, sIdentificator is likewise parsed as a bool for
-                        // bLeaveOlder. Any other text throws, and the result is 0.
-                        iResult = LeaveItemByDate(receivedItem, duplicates,
-                            Convert.ToBoolean(sIdentificator));
+                        iResult = LeaveItemByDate(receivedItem, duplicates, false, sIdentificator);
                         break;
                 }
             }
@@ -673,11 +666,11 @@ namespace BrivoRio.SyncManager.DublicateManager
                 if (oResultsFolder == null) return;
 
                 dtCurrent = DateTime.Now;
-                // A custom format made of the letters "AMPM" is passed to ToString. Its output
-                // decides which folder-name pattern is used for the timestamp suffix.
-                if (!string.IsNullOrEmpty(dtCurrent.ToString("AMPM")))
+                // A 12-hour timestamp with the AM/PM designator where the culture has one, else a
+                // 24-hour one.
+                if (!string.IsNullOrEmpty(dtCurrent.ToString("tt")))
                 {
-                    sDateTime = dtCurrent.ToString("yyyy_MM_dd_h_m_AMPM");
+                    sDateTime = dtCurrent.ToString("yyyy_MM_dd_h_m_tt");
                 }
                 else
                 {
@@ -685,9 +678,9 @@ namespace BrivoRio.SyncManager.DublicateManager
                 }
 
                 subName = oFolder.Name;
-                // If a backup with this folder name already exists, the copy is renamed with a
-                // timestamp. The branch with no UpdFolder moves and renames the source folder
-                // itself rather than a copy.
+                // If a backup with this folder name already exists, the copy is made elsewhere
+                // (in UpdFolder, or else beside the results folder), renamed with a timestamp and
+                // moved in. The source folder itself stays where it is.
                 if (oResultsFolder.Folders.Item(subName) != null)
                 {
                     //--если в папке-хранилище уже есть копии папок с таким же названием ищем и создаем папку
@@ -702,7 +695,7 @@ namespace BrivoRio.SyncManager.DublicateManager
                     }
                     if (oBackupFolder == null)
                     {
-                        var oCopy = oFolder;
+                        var oCopy = CopyOlFolder(oFolder, oResultsFolder.Parent);
                         oCopy.Name = (subName + "_" + sDateTime);
                         oCopy.MoveTo(oResultsFolder);
                     }
@@ -926,13 +919,14 @@ namespace BrivoRio.SyncManager.DublicateManager
 
                 oFilter.Restrict();
                 // Any conflict item already stamped with the same identifier is deleted first, so
-                // the conflicts folder holds at most one copy per identifier. An empty identifier
-                // matches every item that carries the property.
-                foreach (RDOMail oTableItem in oTableItems)
+                // the conflicts folder holds at most one copy per identifier; from the last one
+                // down, so no index shifts past one not yet seen. Without an identifier no item is
+                // known to be the same conflict, and none is deleted.
+                for (var i = string.IsNullOrEmpty(sIdentificator) ? 0 : oTableItems.Count; i > 0; i--)
                 {
                     try
                     {
-                        oTableItem.Delete();
+                        oTableItems[i].Delete();
                     }
                     catch
                     {
@@ -1243,12 +1237,18 @@ namespace BrivoRio.SyncManager.DublicateManager
                                 break;
 
                             case "IPM.StickyNote":
-                                // Sticky notes, and any IPM.Document* class, count as identical as
-                                // soon as the class matches, without comparing any content.
-                                return true;
+                                // Sticky notes, and any IPM.Document* class, count as identical
+                                // when subject and body match, ignoring case.
+                                if (string.Equals(oCurItem.Subject, receivedItem.Subject, StringComparison.OrdinalIgnoreCase) && CompareBody(oCurItem, receivedItem))
+                                {
+                                    return true;
+                                }
+
+                                break;
 
                             default:
-                                if (receivedItem.MessageClass.StartsWith("IPM.Document"))
+                                if (receivedItem.MessageClass.StartsWith("IPM.Document") &&
+                                    string.Equals(oCurItem.Subject, receivedItem.Subject, StringComparison.OrdinalIgnoreCase) && CompareBody(oCurItem, receivedItem))
                                 {
                                     return true;
                                 }
@@ -1287,15 +1287,17 @@ namespace BrivoRio.SyncManager.DublicateManager
                 if (bLeaveExisting) // true - leave existing item
                 {
                     // Only the first duplicate is looked at: the received item is deleted, and the
-                    // method returns 3 even if that delete fails.
+                    // method returns 3; a failed delete is logged and returns 0.
                     foreach (var oItem in foundItemsList)
                     {
                         try
                         {
                             receivedItem.Delete();
                         }
-                        catch
+                        catch (Exception exc)
                         {
+                            FTErrorLogger.Log(exc);
+                            return 0;
                         }
                         return 3;
                     }
@@ -1399,12 +1401,12 @@ namespace BrivoRio.SyncManager.DublicateManager
             try
             {
                 if (oBaseItem == null | oItem == null | !bLog) return;
-                using (var sw = new StreamWriter(DuplicatesManager.PersonalDir + "Lib4Dups.log", true))
+                using (var sw = new StreamWriter(Path.Combine(DuplicatesManager.PersonalDir, "Lib4Dups.log"), true))
                 {
-                    // A header block is written only when both EntryIDs differ from the previous
+                    // A header block is written when either EntryID differs from the previous
                     // call. Later messages about the same pair are appended under the header
                     // already written.
-                    if (oBaseItem.EntryID != staticLogMergeSBaseID & oItem.EntryID != staticLogMergeSItemID)
+                    if (oBaseItem.EntryID != staticLogMergeSBaseID | oItem.EntryID != staticLogMergeSItemID)
                     {
                         sw.WriteLine("=======================================================");
                         sw.WriteLine(DateTime.Now.ToString());
@@ -1465,7 +1467,7 @@ namespace BrivoRio.SyncManager.DublicateManager
                         LogMerge(oBaseItem, oReceivedItem, DuplicatesManager.DebugMode, "Add attachment = " + oRecAtt.FileName);
                         oBaseItem.Attachments.Add(oRecAtt);
                         // Workaround of Redemption 5.6 bug:
-                        oBaseItem.Attachments.Item(1).Position = oBaseItem.Body.Length;
+                        oBaseItem.Attachments.Item(oBaseItem.Attachments.Count).Position = oBaseItem.Body.Length;
                     }
                 }
                 return true;
@@ -1501,10 +1503,10 @@ namespace BrivoRio.SyncManager.DublicateManager
 
                         for (iterator = 0; iterator < listCategories.Length; iterator++)
                         {
-                            // Contains tests for a substring, so a category that is part of a
-                            // longer existing name is treated as already present and is not added.
-                            if (oBaseItem.Categories.Contains(listCategories[iterator])) continue;
-                            oBaseItem.Categories += sListSep + listCategories[iterator];
+                            // Whole names are compared, so a category that is part of a longer
+                            // existing name is still added; an empty list takes no separator.
+                            if (Array.Exists((oBaseItem.Categories ?? "").Split(new[] { sListSep }, StringSplitOptions.None), c => c.Trim() == listCategories[iterator].Trim())) continue;
+                            oBaseItem.Categories += (string.IsNullOrEmpty(oBaseItem.Categories) ? "" : sListSep) + listCategories[iterator];
                             bMergedCategories = true;
                         }
                     }

@@ -82,12 +82,12 @@ namespace BrivoRio.SyncManager.Model
             _lock.EnterWriteLock();
             try
             {
-                // Adding a duplicate id leaves the first item in place and still returns true.
+                // Adding a duplicate id leaves the first item in place and returns false.
                 cache.Add(id, item);
             }
             catch
             {
-                return true;
+                return false;
             }
             finally
             {

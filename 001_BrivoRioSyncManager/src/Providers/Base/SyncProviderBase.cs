@@ -860,9 +860,9 @@ namespace BrivoRio.SyncManager.Providers.Base
             foreach (ItemMetadata itemMeta in Metadata.DeleteDetector.FindUnreportedItems())
             {
                 Log.Debug("Found deleted item [Id = '{0}']", itemMeta.GetStringField("ID"));
-                // we want tombstones.
+                // we want tombstones, with a fresh ID so an item that comes back is seen as new.
                 itemMeta.MarkAsDeleted(newSyncVersion);
-                SaveItemMetadata(itemMeta);
+                StoreItemMetadata(itemMeta, null, newSyncVersion);
                 cDeleted += 1;
             }
 

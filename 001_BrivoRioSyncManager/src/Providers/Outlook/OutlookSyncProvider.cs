@@ -224,6 +224,7 @@ namespace BrivoRio.SyncManager.Providers.Outlook
                 dstItem.Save();
 
                 StoreItemMetadata(item, dstItem, change.ChangeVersion);
+                dstItem.Dispose();
             }
             catch (Exception e)
             {

@@ -84,7 +84,9 @@ namespace BrivoRio.SyncManager.Providers.Outlook
                 throw new ArgumentNullException("data");
             }
 
-            RDOMail item = this.Folder.Items.Add(data.MessageClass);
+            RDOItems items = this.Folder.Items;
+            RDOMail item = items.Add(data.MessageClass);
+            Marshal.ReleaseComObject(items);
 
             var result = new SyncRawItem(item);
             data.CopyTo(result);
@@ -101,7 +103,7 @@ namespace BrivoRio.SyncManager.Providers.Outlook
             try
             {
                 items = this.Folder.Items;
-                item = this.Folder.Items.Find(String.Format("SELECT EntryId FROM Folder " +
+                item = items.Find(String.Format("SELECT EntryId FROM Folder " +
                                                             " WHERE EntryId = '{0}'", EscapeQueryValue(entryId)));
                 if (item != null)
                 {
@@ -234,9 +236,17 @@ namespace BrivoRio.SyncManager.Providers.Outlook
         /// </summary>
         public SyncRawItem GetItem(string entryId)
         {
-            var item = new SyncRawItem(this.Folder.Items.Find(String.Format("SELECT EntryId, LastModificationTime FROM Folder "+
+            RDOItems items = this.Folder.Items;
+            try
+            {
+                var item = new SyncRawItem(items.Find(String.Format("SELECT EntryId, LastModificationTime FROM Folder "+
                                                                             " WHERE EntryId = '{0}'", EscapeQueryValue(entryId))));
-            return item;
+                return item;
+            }
+            finally
+            {
+                Marshal.ReleaseComObject(items);
+            }
         }
 
         public void MergeDuplicates(SyncRawItem remoteItem, SyncRawItem localItem)
@@ -266,9 +276,9 @@ namespace BrivoRio.SyncManager.Providers.Outlook
 
         private bool IsFolderSupported(RDOMail item)
         {
-            // A value of 1 enables duplicate handling for every store kind. Otherwise IMAP4,
-            // Hotmail and EAS stores are excluded.
-            if (1 == (int)Registry.GetValue("HKEY_CURRENT_USER\\Software\\braveBex\\Sync2", "EnableDupManagementForImap", 0))
+            // A value of 1 enables duplicate handling for every store kind. Otherwise, or with no
+            // such key, IMAP4, Hotmail and EAS stores are excluded.
+            if (1 == Convert.ToInt32(Registry.GetValue("HKEY_CURRENT_USER\\Software\\braveBex\\Sync2", "EnableDupManagementForImap", 0)))
             {
                 return true;
             }

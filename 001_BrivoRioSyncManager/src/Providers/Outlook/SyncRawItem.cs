@@ -80,9 +80,9 @@ namespace BrivoRio.SyncManager.Providers.Outlook
 
             this.RdoItem.CopyTo(itemRaw.RdoItem);
            
-            this.RdoItem[0x0E1F000B] = false;
+            itemRaw.RdoItem[0x0E1F000B] = false;
 
-            SetItemFlags(this.RdoItem, this.Flags);
+            SetItemFlags(itemRaw.RdoItem, this.Flags);
         }
 
         public override void Save()

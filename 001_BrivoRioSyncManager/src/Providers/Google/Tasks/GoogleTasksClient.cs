@@ -328,6 +328,7 @@ namespace BrivoRio.SyncManager.Providers.Google.Tasks
             do
             {
                 tasks = listRequest.Execute();
+                listRequest.PageToken = tasks.NextPageToken;
                 if (tasks.Items == null)
                 {
                     // In a do-while, continue jumps to the loop condition, so a page with no items
@@ -339,8 +340,6 @@ namespace BrivoRio.SyncManager.Providers.Google.Tasks
                 {
                     yield return new SyncTaskItem(task);
                 }
-
-                listRequest.PageToken = tasks.NextPageToken;
             }
             while (!string.IsNullOrEmpty(tasks.NextPageToken));
             yield break;
