@@ -1,7 +1,7 @@
 namespace BrivoRio.SyncManager.DublicateManager
 {
     /// <summary>
-    /// What to do with a received item and its duplicates; the values are those of part 005's
+    /// What to do with a received item and its duplicates; the values are those of
     /// FTDuplicatesManager.eUsrSelection.
     /// </summary>
     public enum EUsrSelection
