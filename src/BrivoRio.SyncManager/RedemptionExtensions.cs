@@ -54,8 +54,7 @@ namespace BrivoRio.SyncManager
                 // caller.
                 for (int i = 1; i <= stores.Count; i++)
                 {
-                    IRDOStore current = null;
-                    current = stores.Item(i);
+                    IRDOStore current = stores.Item(i);
                     if (current.Default)
                     {
                         store = current;

@@ -15,8 +15,8 @@ namespace BrivoRio.SyncManager.DublicateManager
         private const short InfNoduplicates = 0;
         private Dictionary<string, FolderInfo> mergedItems;
         private List<string> receivedItemsList;
-        private string staticLogMergeSBaseID;
-        private string staticLogMergeSItemID;
+        private string lastLoggedBaseId;
+        private string lastLoggedItemId;
 
         public static bool CompareBody(IRDOMail item1, IRDOMail item2)
         {
@@ -298,7 +298,6 @@ namespace BrivoRio.SyncManager.DublicateManager
             {
                 var bMerged = false;
                 var bCallConflict = false;
-                var bFound = false;
 
                 // An empty candidate list reports ErrUnknown (-100) rather than 0, so callers can
                 // tell bad input apart from "not merged".
@@ -316,7 +315,6 @@ namespace BrivoRio.SyncManager.DublicateManager
                     {
                         var oBaseItem = oItem;
                         var oMergeItem = receivedItem;
-                        bFound = true;
 
                         switch (receivedItem.MessageClass)
                         {
@@ -387,7 +385,7 @@ namespace BrivoRio.SyncManager.DublicateManager
                         // The first task that merges successfully ends the loop with 2 (merged),
                         // so later candidates are left untouched.
                         if (bMerged)
-                            return 2;
+                            return (short) EUsrSelection.UsrMergeItems;
                     }
                 }
                 // A conflict is raised only for message classes outside the handled list. Known
@@ -400,7 +398,7 @@ namespace BrivoRio.SyncManager.DublicateManager
                 FTErrorLogger.Log(ex);
             }
 
-            return 0;
+            return InfNoduplicates;
         }
 
         public short ProceedDuplicates(RDOMail receivedItem, ICollection<RDOMail> duplicates,
@@ -914,7 +912,7 @@ namespace BrivoRio.SyncManager.DublicateManager
                 var oRes = (RestrictionAnd) oFilter.SetKind(RestrictionKind.RES_AND);
                 var oContent = (RestrictionContent) oRes.Add(RestrictionKind.RES_CONTENT);
                 oContent.ulFuzzyLevel = ContentFuzzyLevel.FL_IGNORECASE;
-                oContent.ulPropTag = (int) iPropID;
+                oContent.ulPropTag = iPropID;
                 oContent.lpProp = sIdentificator;
 
                 oFilter.Restrict();
@@ -943,7 +941,7 @@ namespace BrivoRio.SyncManager.DublicateManager
                             Type.GetTypeFromCLSID(new Guid("4A5E947E-C407-4DCC-A0B5-5658E457153B")));
 
                 receivedItem.UnRead = true;
-                oMapiUtils.HrSetOneProp((object)receivedItem.MAPIOBJECT, (int)iPropID, sIdentificator,
+                oMapiUtils.HrSetOneProp(receivedItem.MAPIOBJECT, iPropID, sIdentificator,
                     true);
 
                 var iItemNumber = 0;
@@ -956,7 +954,7 @@ namespace BrivoRio.SyncManager.DublicateManager
                     iItemNumber++;
                     iPropID = receivedItem.GetIDsFromNames("{00020329-0000-0000-C000-000000000046}",
                         "Lib4Dups_LinkToOriginal_" + iItemNumber) + 30;
-                    oMapiUtils.HrSetOneProp((object)receivedItem.MAPIOBJECT, (int)iPropID, oOriginal.EntryID,
+                    oMapiUtils.HrSetOneProp(receivedItem.MAPIOBJECT, iPropID, oOriginal.EntryID,
                         true);
 
                 }
@@ -1064,14 +1062,12 @@ namespace BrivoRio.SyncManager.DublicateManager
                         break;
                     case "IPM.Task":
                         var oResTask = (RestrictionAnd) oRes.Add(RestrictionKind.RES_AND);
-                        var oContent7 = (RestrictionContent) oResTask.Add(RestrictionKind.RES_CONTENT);
-                        // 0x30000 combines substring and case-insensitive matching on the subject.
-                        // An existing task whose subject contains the received subject therefore
-                        // counts as a candidate.
-                        oContent7.ulFuzzyLevel = (ContentFuzzyLevel) 0x30000;
-                        // ContentFuzzyLevel.FL_SUBSTRING | ContentFuzzyLevel.FL_IGNORECASE;
-                        oContent7.ulPropTag = 0x0037001E;
-                        oContent7.lpProp = oItem.Subject;
+                        var oSubjectContent = (RestrictionContent) oResTask.Add(RestrictionKind.RES_CONTENT);
+                        // The whole subject has to match, ignoring case and non-spacing
+                        // characters.
+                        oSubjectContent.ulFuzzyLevel = ContentFuzzyLevel.FL_IGNORECASE | ContentFuzzyLevel.FL_IGNORENONSPACE;
+                        oSubjectContent.ulPropTag = 0x0037001E;
+                        oSubjectContent.lpProp = oItem.Subject;
                         try
                         {
                             // A task start date narrows the match to items whose start date lies
@@ -1169,11 +1165,9 @@ namespace BrivoRio.SyncManager.DublicateManager
                 {
                     // Candidates of another message class are skipped. The first candidate that is
                     // identical ends the search with true.
-                    if (!(oCurItem.MessageClass != receivedItem.MessageClass))
+                    if (oCurItem.MessageClass == receivedItem.MessageClass)
                     {
-                        var sMessageClass = receivedItem.MessageClass;
-
-                        switch (sMessageClass)
+                        switch (receivedItem.MessageClass)
                         {
                             case "IPM.Appointment":
                                 break;
@@ -1299,7 +1293,7 @@ namespace BrivoRio.SyncManager.DublicateManager
                             FTErrorLogger.Log(exc);
                             return 0;
                         }
-                        return 3;
+                        return (short) EUsrSelection.UsrLeaveExistingItem;
                     }
                 }
                 else
@@ -1309,7 +1303,7 @@ namespace BrivoRio.SyncManager.DublicateManager
                         // Only the first found item is deleted, and the method returns 4. A failed
                         // delete throws, and the catch then returns 0.
                         oItem.Delete();
-                        return 4;
+                        return (short) EUsrSelection.UsrLeaveReceivedItem;
                     }
                 }
                 // This is reached only when the list is empty, and the guard above has already
@@ -1348,33 +1342,32 @@ namespace BrivoRio.SyncManager.DublicateManager
                 // candidate, and Conflict is called once every candidate has failed.
                 foreach (var oItem in foundItemsList)
                 {
-                    var oFoundItem = oItem;
                     try
                     {
                         if (bLeaveOlder)
                         {
-                            if (receivedItem.LastModificationTime > oFoundItem.LastModificationTime)
+                            if (receivedItem.LastModificationTime > oItem.LastModificationTime)
                             {
                                 receivedItem.Delete();
                             }
                             else
                             {
-                                oFoundItem.Delete();
+                                oItem.Delete();
                             }
 
                             // 7 means "kept the older item". 8 below means "kept the newer item".
-                            return 7;
+                            return (short) EUsrSelection.UsrLeaveOlderItem;
                         }
 
-                        if (receivedItem.LastModificationTime < oFoundItem.LastModificationTime)
+                        if (receivedItem.LastModificationTime < oItem.LastModificationTime)
                         {
                             receivedItem.Delete();
                         }
                         else
                         {
-                            oFoundItem.Delete();
+                            oItem.Delete();
                         }
-                        return 8;
+                        return (short) EUsrSelection.UsrLeaveNewerItem;
                     }
                     catch
                     {
@@ -1406,15 +1399,15 @@ namespace BrivoRio.SyncManager.DublicateManager
                     // A header block is written when either EntryID differs from the previous
                     // call. Later messages about the same pair are appended under the header
                     // already written.
-                    if (oBaseItem.EntryID != staticLogMergeSBaseID | oItem.EntryID != staticLogMergeSItemID)
+                    if (oBaseItem.EntryID != lastLoggedBaseId | oItem.EntryID != lastLoggedItemId)
                     {
                         sw.WriteLine("=======================================================");
                         sw.WriteLine(DateTime.Now.ToString());
                         sw.WriteLine("Base item = " + oBaseItem.Subject + " ID = " + oBaseItem.EntryID);
                         sw.WriteLine("Temp item = " + oItem.Subject + " ID = " + oItem.EntryID);
                         sw.WriteLine("-------------------------------------------------------");
-                        staticLogMergeSBaseID = oBaseItem.EntryID;
-                        staticLogMergeSItemID = oItem.EntryID;
+                        lastLoggedBaseId = oBaseItem.EntryID;
+                        lastLoggedItemId = oItem.EntryID;
                     }
                     if (!string.IsNullOrEmpty(sMessage))
                     {
