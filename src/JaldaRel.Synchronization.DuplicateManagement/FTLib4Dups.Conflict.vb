@@ -12,7 +12,7 @@ Partial Friend Class FTLib4Dups
             If IsBackupSupported(ReceivedItem) = False Then Return 0
             Dim oConflictFolder As RDOFolder = Nothing
             If ReceivedItem Is Nothing Or foundItemsList.Count = 0 Then
-                Return -100
+                Return ERR_UNKNOWN
             End If
             oConflictFolder = GetBackupConflictFolder(False, False)
             If oConflictFolder Is Nothing Then Exit Function
@@ -73,7 +73,7 @@ Partial Friend Class FTLib4Dups
 
             ' Success returns 9 and null or empty input returns -100. An unsupported item, a
             ' missing conflicts folder and an exception all return 0.
-            Return 9
+            Return INF_CONFLICT
         Catch ex As Exception
             FTErrorLogger.Log(ex)
         End Try

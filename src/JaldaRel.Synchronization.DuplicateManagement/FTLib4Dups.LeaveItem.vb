@@ -111,14 +111,14 @@ PROC_ERR:
                             DirectCast(itm, IRDOMail).Delete()
                         End If
                         ' 7 means the older copy was kept, and 8 means the newer one was kept.
-                        Return 7
+                        Return FTDuplicatesManager.eUsrSelection.usrLeaveOlderItem
                     Else
                         If ReceivedItem.LastModificationTime < itm.LastModificationTime Then
                             DirectCast(ReceivedItem, IRDOMail).Delete()
                         Else
                             DirectCast(itm, IRDOMail).Delete()
                         End If
-                        Return 8
+                        Return FTDuplicatesManager.eUsrSelection.usrLeaveNewerItem
                     End If
                 Catch
                 End Try
@@ -152,33 +152,27 @@ PROC_ERR:
                                Optional ByVal bLeaveExisting As Boolean = False,
                                Optional ByVal sIdentificator As String = "") As Short
         Try
-            Dim sGUID As String = ""
             If ReceivedItem Is Nothing Or foundItemsList.Count = 0 Then
                 Exit Function
             End If
             If bLeaveExisting Then
                 For Each DupItem As RDOMail In foundItemsList
                     Try
-                        Dim id = DupItem.EntryID
                         ' 3 is returned after the first found item; a failed delete is logged
                         ' and returns 0.
                         DirectCast(ReceivedItem, IRDOMail).Delete()
-                        If Len(sGUID) = 0 Then
-                            sGUID = FTHelper.CreateGUID
-                        End If
                     Catch ex As Exception
                         FTErrorLogger.Log(ex)
                         Return 0
                     End Try
-                    Return 3
+                    Return FTDuplicatesManager.eUsrSelection.usrLeaveExistingItem
                 Next
             Else
                 For Each DupItem As IRDOMail In foundItemsList
-                    Dim id = DupItem.EntryID
                     ' A failure here goes to the outer handler, which logs it and returns 0
                     ' instead of 4.
                     DupItem.Delete()
-                    Return 4
+                    Return FTDuplicatesManager.eUsrSelection.usrLeaveReceivedItem
                 Next
             End If
 

@@ -6,7 +6,7 @@ Partial Friend Class FTLib4Dups
     ''' <summary>
     ''' Merges ReceivedItem into the first item in foundItemsList that has the same MessageClass
     ''' and merges cleanly. It returns -100 when ReceivedItem is Nothing or the list is empty,
-    ''' and 2 as soon as one merge is saved. If a conflict flagged bReadsCanceled and nothing
+    ''' and 2 as soon as one merge is saved. If a conflict flagged bCallConflict and nothing
     ''' merged, it returns the result of Conflict for the whole list. Otherwise it returns 0,
     ''' which also covers any exception.
     ''' </summary>
@@ -17,8 +17,8 @@ Partial Friend Class FTLib4Dups
             Dim mail As Object = Nothing
             Dim mail2 As Object = Nothing
             Dim sEmail As String = ""
-            Dim bReadsCanceled As Boolean
-            Dim bMergeCanceled As Boolean
+            Dim bCallConflict As Boolean
+            Dim bMerged As Boolean
             Dim bItemIsRead As Boolean
 
             Dim strCompanyOut As String = ""
@@ -26,9 +26,9 @@ Partial Friend Class FTLib4Dups
 
             ' Or does not short-circuit here, so foundItemsList.Count is read even when
             ' ReceivedItem is Nothing.
-            If ReceivedItem Is Nothing Or foundItemsList.Count = 0 Then Return -100
+            If ReceivedItem Is Nothing Or foundItemsList.Count = 0 Then Return ERR_UNKNOWN
 
-            ' bReadsCanceled is not reset per item. A conflict on an early candidate still
+            ' bCallConflict is not reset per item. A conflict on an early candidate still
             ' sends everything to Conflict when no later candidate merges.
             For Each itemOnServer In foundItemsList
 
@@ -43,7 +43,6 @@ Partial Friend Class FTLib4Dups
                     ' The other cases cast to the Redemption item type first.
                     mail = itemOnServer
                     mail2 = ReceivedItem
-                    Dim rentryid As String = ReceivedItem.EntryID
 
                     ' This is set just before the Select, so every merge that reaches Save
                     ' marks the kept item unread.
@@ -52,35 +51,35 @@ Partial Friend Class FTLib4Dups
                     ' IPM.Contact.X falls to Case Else and is treated as a conflict.
                     Select Case ReceivedItem.MessageClass
                         Case "IPM.Appointment"
-                            Dim contact As RDOAppointmentItem = CType(mail2, RDOAppointmentItem)
-                            Dim contactOS As RDOAppointmentItem = CType(mail, RDOAppointmentItem)
+                            Dim appointment As RDOAppointmentItem = CType(mail2, RDOAppointmentItem)
+                            Dim appointmentOS As RDOAppointmentItem = CType(mail, RDOAppointmentItem)
 
                             ' And does not short-circuit, so MergeCategories runs even when
                             ' MergeAttachments fails. If either fails, nothing is backed up or
-                            ' saved, and bReadsCanceled stays unchanged, so the appointment
+                            ' saved, and bCallConflict stays unchanged, so the appointment
                             ' never reaches Conflict from here.
-                            If MergeAttachments(contact, contactOS, False) = True And MergeCategories(contact, contactOS) = True Then
+                            If MergeAttachments(appointment, appointmentOS, False) = True And MergeCategories(appointment, appointmentOS) = True Then
 
 
                                 Backup(itemOnServer)
                                 ' For sensitivity and importance the higher value of the two
                                 ' items is kept.
-                                If contact.Sensitivity > contactOS.Sensitivity Then contactOS.Sensitivity = contact.Sensitivity : LogMerge(contactOS, contact, FTDuplicatesManager.DebugMode, "Merged Sensitivity")
-                                If contact.Importance > contactOS.Importance Then contactOS.Importance = contact.Importance : LogMerge(contactOS, contact, FTDuplicatesManager.DebugMode, "Merged Importance")
+                                If appointment.Sensitivity > appointmentOS.Sensitivity Then appointmentOS.Sensitivity = appointment.Sensitivity : LogMerge(appointmentOS, appointment, FTDuplicatesManager.DebugMode, "Merged Sensitivity")
+                                If appointment.Importance > appointmentOS.Importance Then appointmentOS.Importance = appointment.Importance : LogMerge(appointmentOS, appointment, FTDuplicatesManager.DebugMode, "Merged Importance")
 
                                 ' The kept body counts as empty when only LF, CR and spaces
                                 ' remain. It is then replaced by the incoming body, even if
                                 ' that is empty too.
-                                If Len(Replace(Replace(Replace(contactOS.Body, vbLf, ""), vbCr, ""), " ", "")) = 0 Then
-                                    contactOS.Body = contact.Body
-                                    contactOS.BodyFormat = contact.BodyFormat
-                                    LogMerge(contactOS, contact, FTDuplicatesManager.DebugMode, "Merged Notes")
+                                If Len(Replace(Replace(Replace(appointmentOS.Body, vbLf, ""), vbCr, ""), " ", "")) = 0 Then
+                                    appointmentOS.Body = appointment.Body
+                                    appointmentOS.BodyFormat = appointment.BodyFormat
+                                    LogMerge(appointmentOS, appointment, FTDuplicatesManager.DebugMode, "Merged Notes")
                                 End If
-                                If bItemIsRead = True Then contactOS.UnRead = True
+                                If bItemIsRead = True Then appointmentOS.UnRead = True
 
-                                contactOS.Save()
-                                contact.Delete()
-                                bMergeCanceled = True
+                                appointmentOS.Save()
+                                appointment.Delete()
+                                bMerged = True
                             End If
 
 
@@ -241,7 +240,7 @@ Partial Friend Class FTLib4Dups
                                             Else
                                                 conflict = True
                                                 LogMerge(contactOS, contact, FTDuplicatesManager.DebugMode, "Conflict on email " & cif)
-                                                bReadsCanceled = True
+                                                bCallConflict = True
                                             End If
                                         End If
                                     End If
@@ -250,7 +249,7 @@ Partial Friend Class FTLib4Dups
 
                                 If MergePhones(contact, contactOS) = False Then
                                     conflict = True
-                                    bReadsCanceled = True
+                                    bCallConflict = True
                                 End If
 
                                 ' A business address that is new to both BusinessAddress and
@@ -268,7 +267,7 @@ Partial Friend Class FTLib4Dups
                                         Else
                                             conflict = True
                                             LogMerge(contactOS, contact, FTDuplicatesManager.DebugMode, "Conflict on Business address")
-                                            bReadsCanceled = True
+                                            bCallConflict = True
                                         End If
                                     End If
                                 End If
@@ -282,7 +281,7 @@ Partial Friend Class FTLib4Dups
                                         Else
                                             conflict = True
                                             LogMerge(contactOS, contact, FTDuplicatesManager.DebugMode, "Conflict on Home address")
-                                            bReadsCanceled = True
+                                            bCallConflict = True
                                         End If
                                     End If
                                 End If
@@ -300,13 +299,13 @@ Partial Friend Class FTLib4Dups
                                 If MergeCategories(contact, contactOS) = False Then
                                     conflict = True
                                     LogMerge(contactOS, contact, FTDuplicatesManager.DebugMode, "Conflict on Categories")
-                                    bReadsCanceled = True
+                                    bCallConflict = True
                                 End If
 
                                 If MergeAttachments(contact, contactOS, False) = False Then
                                     conflict = True
                                     LogMerge(contactOS, contact, FTDuplicatesManager.DebugMode, "Conflict on Attachments")
-                                    bReadsCanceled = True
+                                    bCallConflict = True
                                 End If
 
                                 ' Every check above runs even after a conflict, so all
@@ -327,9 +326,9 @@ Partial Friend Class FTLib4Dups
                                 Catch
                                 End Try
 
-                                ' bMergeCanceled is set only after a successful save and
+                                ' bMerged is set only after a successful save and
                                 ' delete, and it makes the loop return 2.
-                                bMergeCanceled = True
+                                bMerged = True
                             End If
 
 
@@ -340,7 +339,7 @@ Partial Friend Class FTLib4Dups
                             Backup(itemOnServer)
 
                             ' In the Mail, Activity, Post and Task cases a conflict does not
-                            ' set bReadsCanceled. So it only skips this candidate and does not
+                            ' set bCallConflict. So it only skips this candidate and does not
                             ' on its own lead to Conflict.
                             If MergeAttachments(mail2, mail, False) = False Then conflict = True
 
@@ -368,33 +367,33 @@ Partial Friend Class FTLib4Dups
                             ' throws, the outer Catch logs it and the method returns 0, even
                             ' though the kept item is already saved.
                             mail2.Delete()
-                            bMergeCanceled = True
+                            bMerged = True
 
 
                         Case "IPM.Activity"
-                            Dim contact As RDOJournalItem = CType(mail2, RDOJournalItem)
-                            Dim contactOS As RDOJournalItem = CType(mail, RDOJournalItem)
+                            Dim journal As RDOJournalItem = CType(mail2, RDOJournalItem)
+                            Dim journalOS As RDOJournalItem = CType(mail, RDOJournalItem)
 
                             Backup(itemOnServer)
 
-                            If MergeAttachments(contact, contactOS, False) = False Then conflict = True
+                            If MergeAttachments(journal, journalOS, False) = False Then conflict = True
 
-                            If contact.Sensitivity > contactOS.Sensitivity Then contactOS.Sensitivity = contact.Sensitivity : LogMerge(contactOS, contact, FTDuplicatesManager.DebugMode, "Merged Sensitivity")
+                            If journal.Sensitivity > journalOS.Sensitivity Then journalOS.Sensitivity = journal.Sensitivity : LogMerge(journalOS, journal, FTDuplicatesManager.DebugMode, "Merged Sensitivity")
 
-                            If MergeCategories(contact, contactOS) = False Then conflict = True
+                            If MergeCategories(journal, journalOS) = False Then conflict = True
 
-                            If Len(Replace(Replace(Replace(contactOS.Body, vbLf, ""), vbCr, ""), " ", "")) = 0 Then
-                                contactOS.Body = contact.Body
-                                contactOS.BodyFormat = contact.BodyFormat
-                                LogMerge(contactOS, contact, FTDuplicatesManager.DebugMode, "Merged Notes")
+                            If Len(Replace(Replace(Replace(journalOS.Body, vbLf, ""), vbCr, ""), " ", "")) = 0 Then
+                                journalOS.Body = journal.Body
+                                journalOS.BodyFormat = journal.BodyFormat
+                                LogMerge(journalOS, journal, FTDuplicatesManager.DebugMode, "Merged Notes")
                             End If
 
                             If conflict = True Then Exit Select
-                            If bItemIsRead = True Then contactOS.UnRead = True
+                            If bItemIsRead = True Then journalOS.UnRead = True
 
-                            contactOS.Save()
-                            contact.Delete()
-                            bMergeCanceled = True
+                            journalOS.Save()
+                            journal.Delete()
+                            bMerged = True
 
                         Case "IPM.Post"
 
@@ -417,45 +416,45 @@ Partial Friend Class FTLib4Dups
 
                             postOS.Save()
                             post.Delete()
-                            bMergeCanceled = True
+                            bMerged = True
 
                         Case "IPM.Task"
-                            Dim contact As RDOTaskItem = CType(mail2, RDOTaskItem)
-                            Dim contactOS As RDOTaskItem = CType(mail, RDOTaskItem)
+                            Dim task As RDOTaskItem = CType(mail2, RDOTaskItem)
+                            Dim taskOS As RDOTaskItem = CType(mail, RDOTaskItem)
 
 
                             Backup(itemOnServer)
 
-                            If contact.Importance > contactOS.Importance Then contactOS.Importance = contact.Importance : LogMerge(contactOS, contact, FTDuplicatesManager.DebugMode, "Merged Importance")
-                            If contact.Sensitivity > contactOS.Sensitivity Then contactOS.Sensitivity = contact.Sensitivity : LogMerge(contactOS, contact, FTDuplicatesManager.DebugMode, "Merged Sensitivity")
+                            If task.Importance > taskOS.Importance Then taskOS.Importance = task.Importance : LogMerge(taskOS, task, FTDuplicatesManager.DebugMode, "Merged Importance")
+                            If task.Sensitivity > taskOS.Sensitivity Then taskOS.Sensitivity = task.Sensitivity : LogMerge(taskOS, task, FTDuplicatesManager.DebugMode, "Merged Sensitivity")
 
-                            If MergeCategories(contact, contactOS) = False Then conflict = True
-                            If MergeAttachments(contact, contactOS, False) = False Then conflict = True
+                            If MergeCategories(task, taskOS) = False Then conflict = True
+                            If MergeAttachments(task, taskOS, False) = False Then conflict = True
 
                             ' Unlike the mail and activity cases, both sides strip LF, CR and
                             ' spaces, so a blank incoming body never replaces the kept one.
-                            If Len(Replace(Replace(Replace(contactOS.Body, vbLf, ""), vbCr, ""), " ", "")) = 0 And
-                                 Len(Replace(Replace(Replace(contact.Body, vbLf, ""), vbCr, ""), " ", "")) <> 0 Then
-                                contactOS.Body = contact.Body
-                                contactOS.BodyFormat = contact.BodyFormat
-                                LogMerge(contactOS, contact, FTDuplicatesManager.DebugMode, "Merged Notes")
+                            If Len(Replace(Replace(Replace(taskOS.Body, vbLf, ""), vbCr, ""), " ", "")) = 0 And
+                                 Len(Replace(Replace(Replace(task.Body, vbLf, ""), vbCr, ""), " ", "")) <> 0 Then
+                                taskOS.Body = task.Body
+                                taskOS.BodyFormat = task.BodyFormat
+                                LogMerge(taskOS, task, FTDuplicatesManager.DebugMode, "Merged Notes")
                             End If
                             If conflict = True Then Exit Select
 
 
-                            If bItemIsRead = True Then contactOS.UnRead = True
+                            If bItemIsRead = True Then taskOS.UnRead = True
 
-                            contactOS.Save()
-                            contact.Delete()
+                            taskOS.Save()
+                            task.Delete()
 
-                            bMergeCanceled = True
+                            bMerged = True
 
                         Case Else
 
-                            ' Unsupported classes are not merged. They set bReadsCanceled, so
+                            ' Unsupported classes are not merged. They set bCallConflict, so
                             ' the list goes to Conflict unless another candidate merges.
                             LogMerge(mail, mail2, FTDuplicatesManager.DebugMode, "Can't merge, called conflict, MessageClass = " & ReceivedItem.MessageClass)
-                            bReadsCanceled = True
+                            bCallConflict = True
 
                     End Select
 
@@ -463,11 +462,11 @@ Partial Friend Class FTLib4Dups
 
                 ' Only the first candidate that merges is used, and any remaining duplicates
                 ' are left untouched.
-                If bMergeCanceled = True Then Return 2
+                If bMerged = True Then Return FTDuplicatesManager.eUsrSelection.usrMergeItems
 
             Next
 
-            If bReadsCanceled = True Then Return Conflict(ReceivedItem, foundItemsList, sIdentificator)
+            If bCallConflict = True Then Return Conflict(ReceivedItem, foundItemsList, sIdentificator)
 
         Catch ex As Exception
             ' After an exception the method returns 0, the same code as "nothing merged, no
@@ -476,7 +475,7 @@ Partial Friend Class FTLib4Dups
         End Try
 
 
-        Return 0
+        Return INF_NODUPLICATES
     End Function
 
 

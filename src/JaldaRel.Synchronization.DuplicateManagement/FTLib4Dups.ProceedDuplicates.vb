@@ -62,7 +62,7 @@ Partial Friend Class FTLib4Dups
             ' Identical items skip the user's policy, always keep the existing item and return 1.
             If IsIdenticalItems(ReceivedItem, foundItemsList) Then
                 LeaveItem(ReceivedItem, foundItemsList, True, sIdentificator)
-                Return 1
+                Return INF_IDENTICAL
             End If
             Select Case UserSelection
                 Case FTDuplicatesManager.eUsrSelection.usrMergeItems

@@ -4,8 +4,8 @@ Imports System.Runtime.InteropServices
 Partial Friend Class FTLib4Dups
 
     ''' <summary>
-    ''' Status codes. FindDuplicates returns 1 (the value of INF_IDENTICAL) when it finds
-    ''' candidates and 0 otherwise.
+    ''' Status codes. FindDuplicates returns INF_IDENTICAL when it finds candidates and
+    ''' INF_NODUPLICATES otherwise.
     ''' </summary>
     Const INF_NODUPLICATES As Short = 0
     Const INF_IDENTICAL As Short = 1
@@ -65,18 +65,18 @@ Partial Friend Class FTLib4Dups
             GetFilter(ReceivedItem, filter)
             If filter Is Nothing Then
                 FTErrorLogger.LogInfo("Filter is nothing")
-                Return 0
+                Return INF_NODUPLICATES
             End If
 
             Try
                 filter.Restrict()
             Catch ex As Exception
                 FTErrorLogger.Log(ex)
-                Return 0
+                Return INF_NODUPLICATES
             End Try
             FTErrorLogger.LogInfo("Subject = " + ReceivedItem.Subject + " " + fldr.Name + " count = " + CStr(items.Count))
             If items.Count = 0 Then
-                Return 0
+                Return INF_NODUPLICATES
             End If
             For Each existItem As RDOMail In items
                 ' Skip the received item itself and any item received earlier.
@@ -87,13 +87,13 @@ Partial Friend Class FTLib4Dups
             Next
 
             If foundItemsList.Count > 0 Then
-                Return 1
+                Return INF_IDENTICAL
             Else
-                Return 0
+                Return INF_NODUPLICATES
             End If
         Catch ex As Exception
             FTErrorLogger.Log(ex)
-            Return 0
+            Return INF_NODUPLICATES
         Finally
             ' Release the COM wrappers so the folder and its table are not held open. The
             ' collected items are not released because the caller keeps them.
