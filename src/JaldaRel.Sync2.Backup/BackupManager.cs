@@ -71,7 +71,7 @@ namespace JaldaRel.Sync2.Backup
 
             // Without the lock after the timeout the backup is skipped, and the changes carry
             // over to a later call.
-            if (ShouldSync(info) && this.mutex.WaitOne(config.TimeoutAfter))
+            if (ShouldBackup(info) && this.mutex.WaitOne(config.TimeoutAfter))
             {
                 try
                 {
@@ -129,13 +129,13 @@ namespace JaldaRel.Sync2.Backup
             }
         }
 
-        private bool ShouldSync(FolderBackupInfo backupInfo)
+        private bool ShouldBackup(FolderBackupInfo backupInfo)
         {
-            var changesException = backupInfo.TotalChanges >= this.config.MaxChangedItems;
+            var enoughChanges = backupInfo.TotalChanges >= this.config.MaxChangedItems;
             // Truncated to whole days: 23 hours after the last backup gives 0 and blocks it.
             var timeElapsed = Math.Truncate((DateTime.Now - backupInfo.LastSyncDate).TotalDays);
             // New folders skip both thresholds; others need both the change limit and a full day.
-            return backupInfo.IsNewFolder || (changesException && timeElapsed >= 1);
+            return backupInfo.IsNewFolder || (enoughChanges && timeElapsed >= 1);
         }
     }
 }

@@ -27,7 +27,6 @@ namespace JaldaRel.Sync2.Backup
         {
             get
             {
-                var converter = new System.ComponentModel.TimeSpanConverter();
                 return (TimeSpan)this["TimeoutAfter"];
             }
         }
