@@ -98,9 +98,9 @@ namespace BrivoRio.SyncManager.Providers.Outlook
                         // If the merge throws, the error is logged and the next candidate is
                         // tried. The first success ends the loop.
                         this.Folder.MergeDuplicates(dstItem, duplicate);
-                        ItemMetadata metadata2 = Metadata.CreateItemMetadata(change.ItemId, change.CreationVersion);
+                        ItemMetadata duplicateMetadata = Metadata.CreateItemMetadata(change.ItemId, change.CreationVersion);
                         // Metadata points at the existing duplicate, not at dstItem.
-                        StoreItemMetadata(metadata2, duplicate, change.ChangeVersion);
+                        StoreItemMetadata(duplicateMetadata, duplicate, change.ChangeVersion);
 
                         isMerged = true;
                         break;
@@ -173,8 +173,8 @@ namespace BrivoRio.SyncManager.Providers.Outlook
                 }
                 catch (Exception ex)
                 {
-                    RecoverableErrorData data2 = new RecoverableErrorData(ex, entryId, ex.ToString());
-                    context.RecordRecoverableErrorForItem(data2);
+                    RecoverableErrorData data = new RecoverableErrorData(ex, entryId, ex.ToString());
+                    context.RecordRecoverableErrorForItem(data);
                 }
             }
             catch (Exception ex)

@@ -283,10 +283,10 @@ namespace BrivoRio.SyncManager.Providers.Google.Tasks
                 }
 
                 Log.Debug("Created item '{0}'. Updated: '{1}'", newTask.Title, newTask.Updated);
-                var item1 = new SyncTaskItem(newVersionTask);
+                var addedItem = new SyncTaskItem(newVersionTask);
                 // The cache is keyed by the inserted id, which is also the id of the re-read task.
-                taskCache.AddOrUpdate(newTask.Id, item1);
-                return item1;
+                taskCache.AddOrUpdate(newTask.Id, addedItem);
+                return addedItem;
             }
             catch (Exception ex)
             {
