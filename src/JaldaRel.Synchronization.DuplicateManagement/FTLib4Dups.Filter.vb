@@ -17,7 +17,7 @@ Friend Partial Class FTLib4Dups
             Dim newrestriction1 As Object = Nothing
             Dim newrestriction0_2 As Object = Nothing
             Dim dt As Date
-            Dim FuzzyLevel As Short
+            Dim iSep As Short
             Dim detail As String = ""
             Dim detailresult As String = ""
             Dim DID As Short
@@ -365,16 +365,16 @@ Friend Partial Class FTLib4Dups
                                         ' per-field match above has already used the raw value.
                                         detail = GetNumber(detail, retValue)
                                         ' Every non-blank phone number is expanded into formatted
-                                        ' variants: four fuzzy levels, each idx from 0 to the
+                                        ' variants: four separators, each idx from 0 to the
                                         ' retValue GetNumber returned, and each position j from 0
                                         ' to the length of the formatted result, inclusive at both
                                         ' ends. Each variant adds nineteen substring matches to
                                         ' the OR node. With retValue 2 and a 10-character result
                                         ' that is up to 4 × 3 × 11 = 132 variants, or 2,508
                                         ' restrictions, for a single number.
-                                        For FuzzyLevel = 1 To 4
+                                        For iSep = 1 To 4
                                             For idx = 0 To retValue
-                                                detailresult = FormatPhoneNumber(detail, FuzzyLevel, idx)
+                                                detailresult = FormatPhoneNumber(detail, iSep, idx)
                                                 lenResult = Len(detailresult)
                                                 For j = 0 To lenResult
                                                     ' When j reaches a non-zero idx, positions idx and
@@ -393,7 +393,7 @@ Friend Partial Class FTLib4Dups
                                                             j = j + 2
                                                         End If
                                                     End If
-                                                    appo = FormatPhoneNumber(detailresult, FuzzyLevel, j)
+                                                    appo = FormatPhoneNumber(detailresult, iSep, j)
 
                                                     ' Each variant is tried against every phone
                                                     ' property, not only the field it came from. A
