@@ -903,8 +903,7 @@ namespace BrivoRio.SyncManager.Providers.Base
         {
             try
             {
-                ReplicaMetadata rd = MetaStore.GetReplicaMetadata(IdFormats, ReplicaId);
-                return rd;
+                return MetaStore.GetReplicaMetadata(IdFormats, ReplicaId);
             }
             catch (ReplicaMetadataNotFoundException)
             {
@@ -931,8 +930,7 @@ namespace BrivoRio.SyncManager.Providers.Base
             // id.
             var indexes = new List<IndexSchema> {new IndexSchema(indexedFields, true)};
 
-            ReplicaMetadata rd = MetaStore.InitializeReplicaMetadata(IdFormats, ReplicaId, fields, indexes);
-            return rd;
+            return MetaStore.InitializeReplicaMetadata(IdFormats, ReplicaId, fields, indexes);
         }
 
         private Guid GuidFromInt(int p)

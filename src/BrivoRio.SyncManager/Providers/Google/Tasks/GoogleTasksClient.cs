@@ -35,10 +35,10 @@ namespace BrivoRio.SyncManager.Providers.Google.Tasks
             {
                 Exception error = null;
                 var delay = new[] { 1, 4, 10 };
-                var sleepInterval = 0;
+                var attempt = 0;
                 // Three attempts in all; the sleep also runs after the third failure, before the
                 // rethrow.
-                while (sleepInterval < 3)
+                while (attempt < 3)
                 {
                     try
                     {
@@ -47,9 +47,9 @@ namespace BrivoRio.SyncManager.Providers.Google.Tasks
                     catch (Exception ex)
                     {
                         error = ex;
-                        Thread.Sleep(TimeSpan.FromSeconds(delay[sleepInterval]));
+                        Thread.Sleep(TimeSpan.FromSeconds(delay[attempt]));
                     }
-                    sleepInterval ++;
+                    attempt ++;
                 }
 
                 // Rethrowing resets the stack trace of the last failure; earlier failures are
