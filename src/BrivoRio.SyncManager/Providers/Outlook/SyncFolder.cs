@@ -62,12 +62,12 @@ namespace BrivoRio.SyncManager.Providers.Outlook
                     this.duplicatesManager = new DuplicatesManager();
 
                     RDOSession session = this.Folder.Session;
-                    FTLocalization fTLocalization = new FTLocalization();
-                    fTLocalization.BackupFolderName = "Backup";
-                    fTLocalization.ConflictsFolderName = "Conflicts";
-                    fTLocalization.DuplicateIssuesName = "Duplicate Issues";
+                    FTLocalization localization = new FTLocalization();
+                    localization.BackupFolderName = "Backup";
+                    localization.ConflictsFolderName = "Conflicts";
+                    localization.DuplicateIssuesName = "Duplicate Issues";
 
-                    this.duplicatesManager.LogOn(session, "bravebex.synchronizer", String.Empty, this.Folder, true, fTLocalization);
+                    this.duplicatesManager.LogOn(session, "bravebex.synchronizer", String.Empty, this.Folder, true, localization);
                 }
 
                 return this.duplicatesManager;
